@@ -1,0 +1,3 @@
+CREATE TABLE IF NOT EXISTS UpdateFTP (
+    RutaUpdaterServidor VARCHAR(260) NOT NULL
+);
