@@ -1,6 +1,6 @@
 # Sourced by .ci/run and example/run.sh: starts MariaDB, creates the database "neg", its user and
 # the schema, and exports NEG_CONEXION and MONO_IOMAP for the library.
-if ! mysqladmin ping --silent 2>/dev/null; then
+if ! mysqladmin ping --silent >/dev/null 2>&1; then
   service mariadb start >/dev/null
 fi
 mysql -e "CREATE DATABASE IF NOT EXISTS neg; CREATE USER IF NOT EXISTS 'neg'@'localhost' IDENTIFIED BY 'neg';
