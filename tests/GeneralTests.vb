@@ -5,6 +5,7 @@ Public Class GeneralTests
     Private Shared ReadOnly Archivos As String() = {"PREUpdater.exe", "ruta.cfg", "ICSharpCode.SharpZipLib.dll"}
     Private ReadOnly dir As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly tmp As String = IO.Path.Combine(dir, "RECURSOS", "TMP")
+    Private ReadOnly logUpdater As String = IO.Path.Combine(tmp, "PREUpdater.log")
     Private ReadOnly servidor As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName()) & "/"
     Private ReadOnly cajas As New List(Of String)
     Private ReadOnly login As New Form
@@ -47,12 +48,6 @@ Public Class GeneralTests
         t.Stop()
     End Sub
 
-    Private ReadOnly Property LogUpdater As String
-        Get
-            Return IO.Path.Combine(tmp, "PREUpdater.log")
-        End Get
-    End Property
-
     <Fact>
     Public Sub SinArgumentos_InstalaYLanzaElUpdaterYCierraElLogin()
         Actualizar()
@@ -61,10 +56,10 @@ Public Class GeneralTests
             Assert.True(IO.File.Exists(IO.Path.Combine(tmp, f)), f)
         Next
         For i = 1 To 100
-            If IO.File.Exists(LogUpdater) Then Exit For
+            If IO.File.Exists(logUpdater) Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Dim linea = IO.File.ReadAllText(LogUpdater).Trim()
+        Dim linea = IO.File.ReadAllText(logUpdater).Trim()
         Assert.StartsWith(dir.TrimEnd("/"c), linea)
         Assert.EndsWith("NEGUpdater.exe", linea) ' no entry assembly under the runner: My.Application.Info names the library
         Assert.True(login.IsDisposed)
@@ -96,7 +91,7 @@ Public Class GeneralTests
         Actualizar("otro")
         Assert.Equal({"Actualizacion"}, cajas)
         Assert.Equal("LASTUPD=[7]", IO.File.ReadAllText(IO.Path.Combine(dir, "Updates", "lastupd.log")))
-        Assert.False(IO.File.Exists(LogUpdater))
+        Assert.False(IO.File.Exists(logUpdater))
         Assert.False(login.IsDisposed)
     End Sub
 
@@ -114,7 +109,7 @@ Public Class GeneralTests
         IO.File.Delete(servidor & "ruta.cfg")
         Actualizar()
         Assert.Equal({"ubicacionUpdater"}, cajas)
-        Assert.False(IO.File.Exists(LogUpdater))
+        Assert.False(IO.File.Exists(logUpdater))
         Assert.False(login.IsDisposed)
     End Sub
 
