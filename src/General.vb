@@ -64,12 +64,13 @@ Public Class General
 
                 If Not My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\RECURSOS\TMP\PREUpdater.exe") Then
                     My.Computer.FileSystem.CopyFile(rutaUpdater & "PREUpdater.exe", My.Application.Info.DirectoryPath & "\RECURSOS\TMP\PREUpdater.exe")
-                    My.Computer.FileSystem.CopyFile(rutaUpdater & "ruta.cfg", My.Application.Info.DirectoryPath & "\RECURSOS\TMP\ruta.cfg")
-                    My.Computer.FileSystem.CopyFile(rutaUpdater & "ICSharpCode.SharpZipLib.dll", My.Application.Info.DirectoryPath & "\RECURSOS\TMP\ICSharpCode.SharpZipLib.dll")
+                    My.Computer.FileSystem.CopyFile(rutaUpdater & "ruta.cfg", My.Application.Info.DirectoryPath & "\RECURSOS\TMP\ruta.cfg", True)
+                    My.Computer.FileSystem.CopyFile(rutaUpdater & "ICSharpCode.SharpZipLib.dll", My.Application.Info.DirectoryPath & "\RECURSOS\TMP\ICSharpCode.SharpZipLib.dll", True)
                 Else
                     Dim FInfoNuevoUpdater As FileVersionInfo = FileVersionInfo.GetVersionInfo(rutaUpdater & "PREUpdater.exe")
                     Dim FinfoUpdaterActual As FileVersionInfo = FileVersionInfo.GetVersionInfo(My.Application.Info.DirectoryPath & "\RECURSOS\TMP\PREUpdater.exe")
-                    If FInfoNuevoUpdater.ProductMajorPart > FinfoUpdaterActual.ProductMajorPart Then
+                    If New Version(FInfoNuevoUpdater.ProductMajorPart, FInfoNuevoUpdater.ProductMinorPart, FInfoNuevoUpdater.ProductBuildPart, FInfoNuevoUpdater.ProductPrivatePart) >
+                       New Version(FinfoUpdaterActual.ProductMajorPart, FinfoUpdaterActual.ProductMinorPart, FinfoUpdaterActual.ProductBuildPart, FinfoUpdaterActual.ProductPrivatePart) Then
                         bVersionCorrecta = True
                     End If
 

@@ -79,6 +79,9 @@ Public Class GeneralTests
         IO.File.WriteAllText(IO.Path.Combine(tmp, "ruta.cfg"), "propio")
         Actualizar("ACTUALIZADO")
         Assert.Equal("propio", IO.File.ReadAllText(IO.Path.Combine(tmp, "ruta.cfg")))
+        IO.File.Copy(IO.Path.Combine(dir, "MySqlConnector.dll"), servidor & "PREUpdater.exe", True) ' 2.4.0: newer than 2.0.0 in the minor part only
+        Actualizar("ACTUALIZADO")
+        Assert.Equal(IO.File.ReadAllBytes(servidor & "PREUpdater.exe"), IO.File.ReadAllBytes(IO.Path.Combine(tmp, "PREUpdater.exe")))
         Assert.Empty(cajas)
     End Sub
 
