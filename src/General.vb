@@ -15,7 +15,7 @@ Public Class General
                 'Leo argumentos de inicio
                 If pCommandLineArgs.Count = 0 Then
                     ComprobarActualizacion(pfrmLogin)
-                ElseIf pCommandLineArgs.Count = 1 AndAlso pCommandLineArgs.Item(0).ToString.ToUpper <> "ACTUALIZADO" Then
+                ElseIf pCommandLineArgs.Count = 1 AndAlso pCommandLineArgs.Item(0).ToUpper <> "ACTUALIZADO" Then
                     MessageBox.Show("error actualizacion", "Actualizacion", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End If
             End If
